@@ -27,6 +27,30 @@ Public Class frmSreensaver
     Private Declare Function GetClientRect Lib "user32" (ByVal hwnd As Integer, ByRef lpRect As RECT) As Integer
     Private Declare Function SetParent Lib "user32" (ByVal hWndChild As Integer, ByVal hWndNewParent As Integer) As Integer
 
+    Private Sub frmSreensaver_Load(ByVal sender As Object, ByVal e As System.EventArgs)
+
+        If miPreviewWindowHandle <> 0 Then
+            Dim recPreview As RECT
+
+            ' Show the form inside the preview window, at the size of its client area
+            Call SetParent(Me.Handle.ToInt32, miPreviewWindowHandle)
+            Call GetClientRect(miPreviewWindowHandle, recPreview)
+            mrecScreensaver = New Rectangle(0, 0, recPreview.right - recPreview.left, recPreview.bottom - recPreview.top)
+            Me.Bounds = mrecScreensaver
+        Else
+            mrecScreensaver = Screen.PrimaryScreen.Bounds
+        End If
+
+        ' Only a move away from where the pointer is now closes the form
+        mpntMouseXY = Me.PointToClient(Cursor.Position)
+
+        Call ResizePicture()
+        Call SetPictureLocation()
+
+        tmrScreensaver.Start()
+
+    End Sub
+
     ''' <summary>
     ''' Fires every 10000 ms. SynchronizingObject = Me runs this on the UI thread, so controls can
     ''' be touched here.

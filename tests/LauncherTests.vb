@@ -1,7 +1,4 @@
-''' <summary>
-''' MentationsLauncher.exe run as a program in a folder of its own, with the main program's
-''' stand-in beside it.
-''' </summary>
+''' <summary>MentationsLauncher.exe run in a folder of its own, with the main program's stand-in.</summary>
 Public Class LauncherTests
     Implements IDisposable
 
@@ -11,52 +8,50 @@ Public Class LauncherTests
         mDesktop.Dispose()
     End Sub
 
+    Private Shared Function StartLauncher(ByVal sFolder As String) As Process
+        Return Desktop.Start("mono", Path.Combine(sFolder, "MentationsLauncher.exe"))
+    End Function
+
     <Fact>
     Public Sub StartsTheMainProgramBesideIt()
-        Dim sFolder As String = mDesktop.NewFolder()
-        Dim sMain As String = mDesktop.PutMainProgram(sFolder, "Mentations.exe")
+        Dim sFolder As String = mDesktop.NewFolder("Mentations.exe")
 
-        Assert.True(mDesktop.StartMono(sFolder, "MentationsLauncher.exe").WaitForExit(20000))
-        Assert.True(Desktop.WaitUntil(Function() Desktop.RunningFrom(sMain).Count = 1))
+        Assert.True(StartLauncher(sFolder).WaitForExit(20000))
+        Assert.True(Desktop.WaitUntil(Function() Desktop.RunningFrom(Path.Combine(sFolder, "Mentations.exe")).Count = 1))
     End Sub
 
     <Fact>
     Public Sub WarnsWhenTheMainProgramIsMissing()
-        Dim sFolder As String = mDesktop.NewFolder()
-        Dim p As Process = mDesktop.StartMono(sFolder, "MentationsLauncher.exe")
+        Dim p As Process = StartLauncher(mDesktop.NewFolder())
 
-        Assert.True(Desktop.WaitUntil(Function() Desktop.Windows("^MentationsLauncher$").Length = 1))
+        Desktop.WaitWindow("^MentationsLauncher$")
         Assert.False(p.HasExited)
     End Sub
 
     <Fact>
     Public Sub ReplacesTheMainProgramWithThePendingUpdateAndStartsIt()
-        Dim sFolder As String = mDesktop.NewFolder()
+        Dim sFolder As String = mDesktop.NewFolder("MentationsNew.exe")
         Dim sMain As String = Path.Combine(sFolder, "Mentations.exe")
+        Dim abNew() As Byte = File.ReadAllBytes(Path.Combine(sFolder, "MentationsNew.exe"))
         File.WriteAllText(sMain, "old version")
-        Dim sNew As String = mDesktop.PutMainProgram(sFolder, "MentationsNew.exe")
-        Dim abNew() As Byte = File.ReadAllBytes(sNew)
 
-        Assert.True(mDesktop.StartMono(sFolder, "MentationsLauncher.exe").WaitForExit(20000))
-        Assert.False(File.Exists(sNew))
+        Assert.True(StartLauncher(sFolder).WaitForExit(20000))
+        Assert.False(File.Exists(Path.Combine(sFolder, "MentationsNew.exe")))
         Assert.Equal(abNew, File.ReadAllBytes(sMain))
         Assert.True(Desktop.WaitUntil(Function() Desktop.RunningFrom(sMain).Count = 1))
     End Sub
 
     <Fact>
     Public Sub AFailedReplaceShowsItsMessageAndStartsNothing()
-        Dim sFolder As String = mDesktop.NewFolder()
-        Dim sMain As String = Path.Combine(sFolder, "Mentations.exe")
-        ' A folder in the way makes the rename fail with an IOException (the reboot message)
-        Directory.CreateDirectory(sMain)
-        Dim sNew As String = mDesktop.PutMainProgram(sFolder, "MentationsNew.exe")
-        Dim p As Process = mDesktop.StartMono(sFolder, "MentationsLauncher.exe")
+        Dim sFolder As String = mDesktop.NewFolder("MentationsNew.exe")
+        ' A folder in the way makes the rename fail with an IOException: the reboot message
+        Directory.CreateDirectory(Path.Combine(sFolder, "Mentations.exe"))
+        Dim p As Process = StartLauncher(sFolder)
 
-        Assert.True(Desktop.WaitUntil(Function() Desktop.Windows("^MentationsLauncher$").Length = 1))
+        Desktop.WaitWindow("^MentationsLauncher$")
         Assert.False(p.HasExited)
-        Assert.True(File.Exists(sNew))
-        Assert.Empty(Desktop.RunningFrom(sMain))
-        Assert.Empty(Desktop.RunningFrom(sNew))
+        Assert.True(File.Exists(Path.Combine(sFolder, "MentationsNew.exe")))
+        Assert.Empty(Desktop.RunningFrom(sFolder & "/MentationsNew.exe"))
     End Sub
 
 End Class

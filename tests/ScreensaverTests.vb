@@ -1,54 +1,39 @@
 ''' <summary>
-''' MentationsScreensaver.exe run as a program with the screensaver switches, in a folder of its
-''' own that holds its settings file, under the user32 stand-in.
+''' MentationsScreensaver.exe run with its switches, in a folder of its own that holds its settings
+''' file, under the user32 stand-in.
 ''' </summary>
 Public Class ScreensaverTests
     Implements IDisposable
 
     Private ReadOnly mDesktop As New Desktop
+    Private Const OPTIONS As String = "^Mentations Screensaver Options$"
+    Private Const LOGO As String = "^Mentations Screensaver$"
+    Private Const MESSAGE As String = "^MentationsScreensaver$"
+    Private Const START_OPTION As String = "Start Mentations if it is not already running."
 
     Public Sub Dispose() Implements IDisposable.Dispose
         mDesktop.Dispose()
     End Sub
 
-    Private Shared Function SettingsFile(ByVal sFolder As String) As String
-        Return Path.Combine(sFolder, "MentationsScreensaverConfig.ini")
+    Private Shared Function Values(ByVal sFolder As String, ByVal sOptionName As String) As String()
+        Dim sFile As String = Path.Combine(sFolder, "MentationsScreensaverConfig.ini")
+        Return (From x In XDocument.Load(sFile).Root.Elements("ConfigValues")
+                Where x.Element("OptionName").Value = sOptionName Select x.Element("OptionValue").Value).ToArray()
     End Function
 
-    ''' <summary>The stored values of each option, in the order of the file.</summary>
-    Private Shared Function ReadSettings(ByVal sFolder As String) As Dictionary(Of String, List(Of String))
-        Dim dict As New Dictionary(Of String, List(Of String))
-        If Not File.Exists(SettingsFile(sFolder)) Then Return dict
-        For Each x As XElement In XDocument.Load(SettingsFile(sFolder)).Root.Elements("ConfigValues")
-            Dim sName As String = x.Element("OptionName").Value
-            If Not dict.ContainsKey(sName) Then dict(sName) = New List(Of String)
-            dict(sName).Add(x.Element("OptionValue").Value)
-        Next
-        Return dict
-    End Function
-
-    Private Shared Sub WriteSettings(ByVal sFolder As String, ByVal bStartMentations As Boolean, ByVal sMentationsLocation As String)
-        Dim x As New XElement("ConfigOptions")
-        For Each kv As KeyValuePair(Of String, String) In New Dictionary(Of String, String) From {{"MentationsLocation", sMentationsLocation}, {"StartMentations", bStartMentations.ToString()}}
-            x.Add(New XElement("ConfigValues", New XElement("OptionSection", "General"), New XElement("OptionName", kv.Key), New XElement("OptionValue", kv.Value)))
-        Next
-        x.Save(SettingsFile(sFolder))
-    End Sub
-
-    ''' <summary>A folder with the launcher and the main program's stand-in beside it.</summary>
-    Private Function LauncherFolder() As String
+    ''' <summary>A folder with the screensaver and its settings, in the form clsSettings writes.</summary>
+    Private Function ScreensaverFolder(ByVal bStartMentations As Boolean, ByVal sMentationsLocation As String) As String
         Dim sFolder As String = mDesktop.NewFolder()
-        mDesktop.PutMainProgram(sFolder, "Mentations.exe")
+        Dim x As XElement = <ConfigOptions>
+                                <ConfigValues><OptionSection>General</OptionSection><OptionName>MentationsLocation</OptionName><OptionValue><%= sMentationsLocation %></OptionValue></ConfigValues>
+                                <ConfigValues><OptionSection>General</OptionSection><OptionName>StartMentations</OptionName><OptionValue><%= bStartMentations %></OptionValue></ConfigValues>
+                            </ConfigOptions>
+        x.Save(Path.Combine(sFolder, "MentationsScreensaverConfig.ini"))
         Return sFolder
     End Function
 
-    Private Shared Function OneWindow(ByVal sPattern As String) As String
-        Dim asFound() As String = Nothing
-        Assert.True(Desktop.WaitUntil(Function()
-                                          asFound = Desktop.Windows(sPattern)
-                                          Return asFound.Length = 1
-                                      End Function), "no window " & sPattern)
-        Return asFound(0)
+    Private Shared Function StartScreensaver(ByVal sFolder As String, ByVal sSwitch As String, Optional ByVal bDesktopLocked As Boolean = False) As Process
+        Return Desktop.Start("mono", Path.Combine(sFolder, "MentationsScreensaver.exe") & " " & sSwitch, bDesktopLocked)
     End Function
 
     <Fact>
@@ -56,110 +41,102 @@ Public Class ScreensaverTests
         Dim sFolder As String = mDesktop.NewFolder()
         Dim sPicked As String = Path.Combine(mDesktop.NewFolder(), "mentationslauncher.EXE")
         File.WriteAllText(sPicked, "")
-        Dim p As Process = mDesktop.StartMono(sFolder, "MentationsScreensaver.exe", "/c")
-        Dim sOptions As String = OneWindow("^Mentations Screensaver Options$")
+        Dim p As Process = StartScreensaver(sFolder, "/c")
+        Dim sOptions As String = Desktop.WaitWindow(OPTIONS)
 
-        ' The first run has written the defaults, and the dialog shows them
-        Dim dict As Dictionary(Of String, List(Of String)) = ReadSettings(sFolder)
-        Assert.Equal({"False"}, dict("StartMentations"))
-        Assert.EndsWith("\Mentations\MentationsLauncher.exe", dict("MentationsLocation").Single())
-        Assert.NotNull(Desktop.FindPart(sOptions, dict("MentationsLocation")(0)).Id)
+        ' The first run wrote the defaults, and the dialog shows them
+        Assert.Equal({"False"}, Values(sFolder, "StartMentations"))
+        Dim sDefault As String = Values(sFolder, "MentationsLocation").Single()
+        Assert.EndsWith("\Mentations\MentationsLauncher.exe", sDefault)
+        Assert.Contains(Desktop.Parts(sOptions), Function(x) x.Name = sDefault)
 
-        Desktop.Click(Desktop.FindPart(sOptions, "..."))
-        OneWindow("^Files of type:$")
+        Desktop.Click(sOptions, "...")
+        Desktop.WaitWindow("^Files of type:$")
         Desktop.Tool("xdotool", "type --delay 20 '" & sPicked & "'")
         Desktop.Tool("xdotool", "key Return")
-        Assert.True(Desktop.WaitUntil(Function() Desktop.FindPart(sOptions, sPicked).Id IsNot Nothing))
+        Assert.True(Desktop.WaitUntil(Function() Desktop.Parts(sOptions).Exists(Function(x) x.Name = sPicked)))
+        Desktop.Click(sOptions, START_OPTION)
+        Desktop.Click(sOptions, "OK")
 
-        Desktop.Click(Desktop.FindPart(sOptions, "Start Mentations if it is not already running."))
-        Desktop.Click(Desktop.FindPart(sOptions, "OK"))
         Assert.True(p.WaitForExit(10000))
-        dict = ReadSettings(sFolder)
-        Assert.Equal({"True"}, dict("StartMentations"))
-        Assert.Equal({sPicked}, dict("MentationsLocation"))
+        Assert.Equal({"True"}, Values(sFolder, "StartMentations"))
+        Assert.Equal({sPicked}, Values(sFolder, "MentationsLocation"))
     End Sub
 
     <Fact>
     Public Sub OptionsWarnOnAnInvalidLocationAndCancelStoresNothing()
-        Dim sFolder As String = mDesktop.NewFolder()
-        WriteSettings(sFolder, False, "/opt/Mentations/Mentations.exe")
-        Dim sStored As String = File.ReadAllText(SettingsFile(sFolder))
-        Dim p As Process = mDesktop.StartMono(sFolder, "MentationsScreensaver.exe", "/c")
-        Dim sOptions As String = OneWindow("^Mentations Screensaver Options$")
+        Dim sFolder As String = ScreensaverFolder(False, "/opt/Mentations/Mentations.exe")
+        Dim sStored As String = File.ReadAllText(Path.Combine(sFolder, "MentationsScreensaverConfig.ini"))
+        Dim p As Process = StartScreensaver(sFolder, "/c")
+        Dim sOptions As String = Desktop.WaitWindow(OPTIONS)
 
-        Desktop.Click(Desktop.FindPart(sOptions, "Start Mentations if it is not already running."))
-        Desktop.Click(Desktop.FindPart(sOptions, "OK"))
-        Desktop.Click(Desktop.FindPart(OneWindow("^MentationsScreensaver$"), "OK"))
-        Assert.True(Desktop.WaitUntil(Function() Desktop.Windows("^MentationsScreensaver$").Length = 0))
-        Assert.Equal(sStored, File.ReadAllText(SettingsFile(sFolder)))
+        Desktop.Click(sOptions, START_OPTION)
+        Desktop.Click(sOptions, "OK")
+        Desktop.Click(Desktop.WaitWindow(MESSAGE), "OK")
+        Assert.True(Desktop.WaitUntil(Function() Desktop.Windows(MESSAGE).Length = 0))
+        Desktop.Click(sOptions, "Cancel")
 
-        Desktop.Click(Desktop.FindPart(sOptions, "Cancel"))
         Assert.True(p.WaitForExit(10000))
-        Assert.Equal(sStored, File.ReadAllText(SettingsFile(sFolder)))
+        Assert.Equal(sStored, File.ReadAllText(Path.Combine(sFolder, "MentationsScreensaverConfig.ini")))
     End Sub
 
     <Fact>
     Public Sub RunStartsTheLauncherAndRecordsBothProcessIds()
-        Dim sLauncherFolder As String = LauncherFolder()
-        Dim sFolder As String = mDesktop.NewFolder()
-        WriteSettings(sFolder, True, Path.Combine(sLauncherFolder, "MentationsLauncher.exe"))
-        Dim p As Process = mDesktop.StartMono(sFolder, "MentationsScreensaver.exe", "/s")
+        Dim sLauncherFolder As String = mDesktop.NewFolder("Mentations.exe")
+        Dim sFolder As String = ScreensaverFolder(True, Path.Combine(sLauncherFolder, "MentationsLauncher.exe"))
+        Dim p As Process = StartScreensaver(sFolder, "/s")
 
-        Assert.True(Desktop.WaitUntil(Function() ReadSettings(sFolder).ContainsKey("MentationsScreensaverPID")))
-        Dim dict As Dictionary(Of String, List(Of String)) = ReadSettings(sFolder)
-        Assert.Equal({Desktop.RunningFrom(Path.Combine(sLauncherFolder, "Mentations.exe")).Single().ToString()}, dict("MentationsPID"))
-        Assert.Equal({p.Id.ToString()}, dict("MentationsScreensaverPID"))
-        Assert.Empty(Desktop.Windows("^Mentations Screensaver$"))
+        Assert.True(Desktop.WaitUntil(Function() Values(sFolder, "MentationsScreensaverPID").Length > 0))
+        Dim iMain As Integer = Desktop.RunningFrom(Path.Combine(sLauncherFolder, "Mentations.exe")).Single()
+        Assert.Equal({iMain.ToString()}, Values(sFolder, "MentationsPID"))
+        Assert.Equal({p.Id.ToString()}, Values(sFolder, "MentationsScreensaverPID"))
+        Assert.Empty(Desktop.Windows(LOGO))
         Assert.False(p.HasExited)
     End Sub
 
     <Fact>
     Public Sub RunWarnsWhenTheLocationIsNotTheLauncher()
-        Dim sMain As String = Path.Combine(LauncherFolder(), "Mentations.exe")
-        Dim sFolder As String = mDesktop.NewFolder()
-        WriteSettings(sFolder, True, sMain)
-        mDesktop.StartMono(sFolder, "MentationsScreensaver.exe", "/s")
+        Dim sMain As String = Path.Combine(mDesktop.NewFolder("Mentations.exe"), "Mentations.exe")
+        Dim sFolder As String = ScreensaverFolder(True, sMain)
+        StartScreensaver(sFolder, "/s")
 
-        OneWindow("^MentationsScreensaver$")
+        Desktop.WaitWindow(MESSAGE)
         Assert.Empty(Desktop.RunningFrom(sMain))
-        Assert.False(ReadSettings(sFolder).ContainsKey("MentationsPID"))
+        Assert.Empty(Values(sFolder, "MentationsPID"))
     End Sub
 
     <Fact>
     Public Sub RunBringsTheRunningMainProgramToTheFront()
-        mDesktop.Start(mDesktop.PutMainProgram(mDesktop.NewFolder(), "Mentations.exe"), "")
-        Dim sMain As String = OneWindow("^Mentations - ")
+        Desktop.Start(Path.Combine(mDesktop.NewFolder("Mentations.exe"), "Mentations.exe"), "")
+        Dim sMain As String = Desktop.WaitWindow("^Mentations - ")
         Desktop.Tool("xdotool", "windowunmap --sync " & sMain)
-        Dim sFolder As String = mDesktop.NewFolder()
-        WriteSettings(sFolder, True, Path.Combine(LauncherFolder(), "MentationsLauncher.exe"))
-        Dim p As Process = mDesktop.StartMono(sFolder, "MentationsScreensaver.exe", "/s")
+        Dim sFolder As String = ScreensaverFolder(True, Path.Combine(mDesktop.NewFolder("Mentations.exe"), "MentationsLauncher.exe"))
+        Dim p As Process = StartScreensaver(sFolder, "/s")
 
-        Assert.True(Desktop.WaitUntil(Function() Desktop.Viewable(sMain)))
+        Assert.True(Desktop.WaitUntil(Function() Desktop.Tool("xwininfo", "-id " & sMain).Contains("IsViewable")))
         Threading.Thread.Sleep(1000)
-        Assert.Empty(Desktop.Windows("^Mentations Screensaver$"))
-        Assert.False(ReadSettings(sFolder).ContainsKey("MentationsPID"))
+        Assert.Empty(Desktop.Windows(LOGO))
+        Assert.Empty(Values(sFolder, "MentationsPID"))
         Assert.False(p.HasExited)
     End Sub
 
-    ''' <summary>Starts the full-screen run with the pointer resting over where the form opens.</summary>
-    Private Function StartLogoForm(ByVal sFolder As String, ByVal bDesktopLocked As Boolean, ByRef p As Process) As String
+    ''' <summary>Starts the full-screen run with the pointer resting where the form opens.</summary>
+    Private Shared Function StartLogoForm(ByVal sFolder As String, ByVal bDesktopLocked As Boolean, ByRef p As Process) As String
         Desktop.Tool("xdotool", "mousemove 60 60")
-        p = mDesktop.StartMono(sFolder, "MentationsScreensaver.exe", "/s", bDesktopLocked)
-        Return OneWindow("^Mentations Screensaver$")
+        p = StartScreensaver(sFolder, "/s", bDesktopLocked)
+        Return Desktop.WaitWindow(LOGO)
     End Function
 
     <Fact>
     Public Sub RunShowsTheLogoThatMovesUntilAKeyIsPressed()
-        Dim sFolder As String = mDesktop.NewFolder()
-        WriteSettings(sFolder, False, Path.Combine(LauncherFolder(), "MentationsLauncher.exe"))
         Dim p As Process = Nothing
-        Dim sForm As String = StartLogoForm(sFolder, False, p)
+        Dim sForm As String = StartLogoForm(ScreensaverFolder(False, ""), False, p)
 
-        ' The form's client window, then the picture
-        Dim pntBefore As Desktop.Part = Desktop.Parts(sForm)(1)
+        ' Parts: the form's client window, then the picture
+        Dim partBefore As Desktop.Part = Desktop.Parts(sForm)(1)
         Threading.Thread.Sleep(11000)
-        Dim pntAfter As Desktop.Part = Desktop.Parts(sForm)(1)
-        Assert.NotEqual(New Point(pntBefore.X, pntBefore.Y), New Point(pntAfter.X, pntAfter.Y))
+        Dim partAfter As Desktop.Part = Desktop.Parts(sForm)(1)
+        Assert.NotEqual(New Point(partBefore.X, partBefore.Y), New Point(partAfter.X, partAfter.Y))
         Assert.False(p.HasExited)
 
         ' Without a window manager nothing gives the form the keyboard focus, so the test does
@@ -170,10 +147,8 @@ Public Class ScreensaverTests
 
     <Fact>
     Public Sub RunClosesOnARealMouseMove()
-        Dim sFolder As String = mDesktop.NewFolder()
-        WriteSettings(sFolder, False, "")
         Dim p As Process = Nothing
-        StartLogoForm(sFolder, False, p)
+        StartLogoForm(ScreensaverFolder(False, ""), False, p)
         Threading.Thread.Sleep(1000)
         Assert.False(p.HasExited)
 
@@ -183,34 +158,28 @@ Public Class ScreensaverTests
 
     <Fact>
     Public Sub RunOnALockedDesktopShowsTheLogoAndRunsNoLauncher()
-        Dim sLauncherFolder As String = LauncherFolder()
-        Dim sFolder As String = mDesktop.NewFolder()
-        WriteSettings(sFolder, True, Path.Combine(sLauncherFolder, "MentationsLauncher.exe"))
-        Dim p As Process = Nothing
-        StartLogoForm(sFolder, True, p)
+        Dim sLauncherFolder As String = mDesktop.NewFolder("Mentations.exe")
+        Dim sFolder As String = ScreensaverFolder(True, Path.Combine(sLauncherFolder, "MentationsLauncher.exe"))
+        StartLogoForm(sFolder, True, Nothing)
 
         Assert.Empty(Desktop.RunningFrom(sLauncherFolder))
-        Assert.False(ReadSettings(sFolder).ContainsKey("MentationsPID"))
+        Assert.Empty(Values(sFolder, "MentationsPID"))
     End Sub
 
     <Fact>
     Public Sub PreviewShowsTheLogoInsideTheHostWindowAndStaysOnAMouseMove()
-        Dim sFolder As String = mDesktop.NewFolder()
-        mDesktop.Start(Path.Combine(Desktop.StubBin, "preview-host"), "mono " & Path.Combine(sFolder, "MentationsScreensaver.exe"))
-        Dim sHost As String = OneWindow("^Screen Saver Preview$")
-        Dim partHost As Desktop.Part = Nothing
+        Dim sScreensaver As String = Path.Combine(mDesktop.NewFolder(), "MentationsScreensaver.exe")
+        Desktop.Start(Path.Combine(Desktop.StubBin, "preview-host"), "mono " & sScreensaver)
+        Dim sHost As String = Desktop.WaitWindow("^Screen Saver Preview$")
 
-        Assert.True(Desktop.WaitUntil(Function()
-                                          Dim lst As List(Of Desktop.Part) = Desktop.Parts(sHost)
-                                          If lst.Count > 0 Then partHost = lst(0)
-                                          Return lst.Count > 1
-                                      End Function))
-        Assert.Equal(New Size(152, 112), New Size(partHost.Width, partHost.Height))
-        Assert.Equal(New Point(0, 0), New Point(partHost.X, partHost.Y))
+        ' Parts: the form's client window, then the picture
+        Assert.True(Desktop.WaitUntil(Function() Desktop.Parts(sHost).Count > 1))
+        Dim partForm As Desktop.Part = Desktop.Parts(sHost)(0)
+        Assert.Equal(New Rectangle(0, 0, 152, 112), New Rectangle(partForm.X, partForm.Y, partForm.Width, partForm.Height))
 
-        Desktop.Tool("xdotool", String.Format("mousemove {0} {1} sleep 0.5 mousemove {2} {3}", partHost.ScreenX + 10, partHost.ScreenY + 10, partHost.ScreenX + 50, partHost.ScreenY + 50))
+        Desktop.Tool("xdotool", String.Format("mousemove {0} {1} sleep 0.5 mousemove {2} {3}", partForm.ScreenX + 10, partForm.ScreenY + 10, partForm.ScreenX + 50, partForm.ScreenY + 50))
         Threading.Thread.Sleep(1000)
-        Assert.Single(Desktop.RunningFrom(Path.Combine(sFolder, "MentationsScreensaver.exe") & ChrW(0) & "/p"))
+        Assert.Single(Desktop.RunningFrom(sScreensaver & ChrW(0) & "/p"))
     End Sub
 
 End Class

@@ -139,8 +139,6 @@ Public Class ScreensaverTests
         Assert.NotEqual(New Point(partBefore.X, partBefore.Y), New Point(partAfter.X, partAfter.Y))
         Assert.False(p.HasExited)
 
-        ' Without a window manager nothing gives the form the keyboard focus, so the test does
-        Desktop.Tool("xdotool", "windowfocus --sync " & sForm)
         Desktop.Tool("xdotool", "key a")
         Assert.True(p.WaitForExit(10000))
     End Sub

@@ -32,8 +32,8 @@ Public Class Desktop
         Return sFolder
     End Function
 
-    Public Shared Function Start(ByVal sFileName As String, ByVal sArguments As String, Optional ByVal bDesktopLocked As Boolean = False) As Process
-        Dim psi As New ProcessStartInfo(sFileName, sArguments) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+    Public Shared Function Start(ByVal sFileName As String, ByVal sArguments As String, Optional ByVal bDesktopLocked As Boolean = False, Optional ByVal bReadOutput As Boolean = False) As Process
+        Dim psi As New ProcessStartInfo(sFileName, sArguments) With {.UseShellExecute = False, .RedirectStandardOutput = bReadOutput}
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         psi.EnvironmentVariables("LD_LIBRARY_PATH") = StubBin
         psi.EnvironmentVariables("USER32_DESKTOP_LOCKED") = If(bDesktopLocked, "1", "0")
@@ -42,7 +42,7 @@ Public Class Desktop
 
     ''' <summary>Runs a tool such as xdotool to its end and returns what it printed.</summary>
     Public Shared Function Tool(ByVal sTool As String, ByVal sArguments As String) As String
-        Using p As Process = Start(sTool, sArguments)
+        Using p As Process = Start(sTool, sArguments, bReadOutput:=True)
             Return p.StandardOutput.ReadToEnd()
         End Using
     End Function

@@ -289,7 +289,8 @@ Module modMain
                 End If
             Next
 
-            If Not p Is Nothing Then
+            ' Disposing the matched process would close the handle being returned.
+            If Not p Is Nothing AndAlso iReturn = 0 Then
                 p.Dispose()
             End If
         Catch

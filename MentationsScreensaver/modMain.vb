@@ -246,7 +246,7 @@ Module modMain
 
             ' Look for Mentations process
             For i = 0 To aProcesses.GetUpperBound(0)
-                p = CType(aProcesses.GetValue(i), Process)
+                p = aProcesses(i)
                 If p.ProcessName.ToLower = "mentations" Then
                     iReturn = p.Id
 
@@ -280,7 +280,7 @@ Module modMain
 
             ' Look for Mentations process
             For i = 0 To aProcesses.GetUpperBound(0)
-                p = CType(aProcesses.GetValue(i), Process)
+                p = aProcesses(i)
                 If p.ProcessName.ToLower = "mentations" Then
                     iReturn = p.Handle.ToInt32
 

@@ -33,20 +33,20 @@ Module modMain
             Catch ex As System.IO.IOException
                 errOccurred = True
 
-                MessageBox.Show("Please reboot your system in order to use the new version of Mentations.", Application.ProductName, Nothing, MessageBoxIcon.Information)
+                MessageBox.Show("Please reboot your system in order to use the new version of Mentations.", Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Information)
 
             Catch ex As Exception
                 errOccurred = True
 
                 If Environment.OSVersion.Version.Major >= 6 Then
                     If ex.Message.ToLower() Like "*access to the path*" OrElse ex.Message.ToLower() Like "*procedure call or argument is not valid*" Then
-                        MessageBox.Show("The Mentations update requires administrator privileges in order to continue. Therefore, please restart Mentations by right-clicking on it (i.e., MentationsLauncher.exe) and choosing the ""Run as administrator"" option.", Application.ProductName, Nothing, MessageBoxIcon.Warning)
+                        MessageBox.Show("The Mentations update requires administrator privileges in order to continue. Therefore, please restart Mentations by right-clicking on it (i.e., MentationsLauncher.exe) and choosing the ""Run as administrator"" option.", Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Warning)
                         Exit Sub
                     End If
                 End If
 
                 ' Display descriptive error message
-                MessageBox.Show(ex.Source & ": " & ex.Message, Application.ProductName, Nothing, MessageBoxIcon.Error)
+                MessageBox.Show(ex.Source & ": " & ex.Message, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
         End If
 
@@ -54,7 +54,7 @@ Module modMain
             If System.IO.File.Exists(Application.StartupPath & "\Mentations.exe") Then
                 Shell(Application.StartupPath & "\Mentations.exe", vbNormalFocus)
             Else
-                MessageBox.Show("Could not find the Mentations executable - please make sure it is located in the same directory as MentationsLauncher.exe", Application.ProductName, Nothing, MessageBoxIcon.Warning)
+                MessageBox.Show("Could not find the Mentations executable - please make sure it is located in the same directory as MentationsLauncher.exe", Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             End If
         End If
     End Sub
